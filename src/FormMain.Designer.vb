@@ -29,6 +29,7 @@ Partial Class FormMain
         Me.ListBox1 = New System.Windows.Forms.ListBox()
         Me.ContextMenuStrip1 = New System.Windows.Forms.ContextMenuStrip(Me.components)
         Me.リストから除去ToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
+        Me.LogFileToolStripMenuItem1 = New System.Windows.Forms.ToolStripMenuItem()
         Me.Timer1 = New System.Windows.Forms.Timer(Me.components)
         Me.Button1 = New System.Windows.Forms.Button()
         Me.Button2 = New System.Windows.Forms.Button()
@@ -70,7 +71,7 @@ Partial Class FormMain
         '
         'ContextMenuStrip1
         '
-        Me.ContextMenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.リストから除去ToolStripMenuItem})
+        Me.ContextMenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.リストから除去ToolStripMenuItem, Me.LogFileToolStripMenuItem1})
         Me.ContextMenuStrip1.Name = "ContextMenuStrip1"
         Me.ContextMenuStrip1.Size = New System.Drawing.Size(143, 26)
         '
@@ -79,6 +80,12 @@ Partial Class FormMain
         Me.リストから除去ToolStripMenuItem.Name = "リストから除去ToolStripMenuItem"
         Me.リストから除去ToolStripMenuItem.Size = New System.Drawing.Size(142, 22)
         Me.リストから除去ToolStripMenuItem.Text = "リストから除去"
+        '
+        'LogFileToolStripMenuItem1
+        '
+        Me.LogFileToolStripMenuItem1.Name = "LogFileToolStripMenuItem1"
+        Me.LogFileToolStripMenuItem1.Size = New System.Drawing.Size(142, 22)
+        Me.LogFileToolStripMenuItem1.Text = "ログファイル"
         '
         'Timer1
         '
@@ -171,6 +178,7 @@ Partial Class FormMain
     Friend WithEvents Timer1 As System.Windows.Forms.Timer
     Friend WithEvents ContextMenuStrip1 As System.Windows.Forms.ContextMenuStrip
     Friend WithEvents リストから除去ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents LogFileToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents Button1 As Button
     Friend WithEvents Button2 As Button
     Friend WithEvents Label1 As Label

@@ -685,7 +685,7 @@ Free:
         Dim AsmFullPath As String
         AsmFullPath = System.Reflection.Assembly.GetExecutingAssembly.Location
         Dim i As Long
-        Dim Eas() As String = Split(AsmFullPath, "\")
+        Dim Eas() As String = Split(AsmFullPath, IO.Path.DirectorySeparatorChar)
         Dim CF As Long = UBound(Eas)
         AsmFullPath = Eas(0)
 
@@ -1095,8 +1095,11 @@ Free:
         ' setting leaves the port's own default.
         FlgRTS = GetCnf("RTS", "ON") = "ON"
         FlgDTR = GetCnf("DTR", "OFF") = "ON"
-        buf.DiscardNull = True
-        buf.ReceivedBytesThreshold = 1
+        ' Mono does not implement these two.
+        If Type.GetType("Mono.Runtime") Is Nothing Then
+            buf.DiscardNull = True
+            buf.ReceivedBytesThreshold = 1
+        End If
         ' -1 is an infinite timeout, so Write blocks until the driver accepts the bytes.
         buf.ReadTimeout = -1
         buf.WriteTimeout = -1
@@ -1304,7 +1307,7 @@ Free:
 
     End Sub
     Private Function SendNCD(varData As String) As String
-        If StrReverse(varData).Substring(0, 1) <> vbCrLf Then
+        If Strings.Right(varData, 2) <> vbCrLf Then
             varData += vbCrLf
         End If
         Dim EasO() As String = Split(varData, vbCrLf)
@@ -1523,7 +1526,7 @@ Free:
         MyLog.LogWrite("Application--Closed")
         MyLog.LogWrite("-------------------")
     End Sub
-    Private Sub LogFileToolStripMenuItem1_Click(sender As Object, e As EventArgs)
+    Private Sub LogFileToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles LogFileToolStripMenuItem1.Click
         OpenInTheEditor(MyLog.FilePath)
     End Sub
 #End Region
