@@ -110,14 +110,17 @@ Public MustInherit Class Bench
         Loop
     End Sub
 
-    ''' <summary>What the machine has heard, parity checked and dropped.</summary>
+    ''' <summary>What the machine has heard until the line goes quiet, parity checked and dropped.</summary>
     Protected Function Heard() As String
-        Threading.Thread.Sleep(200)
         Dim Text As String = ""
+        Threading.Thread.Sleep(200)
         Do While Line.BytesToRead > 0
-            Dim b As Integer = Line.ReadByte()
-            Assert.Equal(0, Convert.ToString(b, 2).Count(Function(c) c = "1"c) Mod 2)
-            Text += ChrW(b And &H7F)
+            Do While Line.BytesToRead > 0
+                Dim b As Integer = Line.ReadByte()
+                Assert.Equal(0, Convert.ToString(b, 2).Count(Function(c) c = "1"c) Mod 2)
+                Text += ChrW(b And &H7F)
+            Loop
+            Threading.Thread.Sleep(200)
         Loop
         Return Text
     End Function

@@ -1,5 +1,3 @@
-Imports System.Threading.Tasks
-
 ''' <summary>One test for each job of JOBS.md, through FormMain as the program joins it.</summary>
 Public Class JobTests
     Inherits Bench
@@ -85,14 +83,15 @@ Public Class JobTests
         Load("BreakMessage=ON")
         Form.SetFile(NcFile("a.nc", "O1" + vbCrLf + String.Join(vbCrLf, Enumerable.Repeat("G01 X1.", 3000)) + vbCrLf + "O2" + vbCrLf + "M30"))
         ' The machine says stop as soon as the send begins.
-        Dim Stopper As Task = Task.Run(Sub()
-                                           Line.ReadByte()
-                                           Line.Write(DC3)
-                                       End Sub)
+        Dim Stopper As New Threading.Thread(Sub()
+                                                Line.ReadByte()
+                                                Line.Write(DC3)
+                                            End Sub)
+        Stopper.Start()
         Answer("OK")
         Machine(DC1)
         Tick()
-        Stopper.Wait()
+        Stopper.Join()
         Assert.Equal("送信停止", Status)
         Assert.Single(Seen)
         Dim Holding As String = Member([Call]("Files_"), "NakedStr")
