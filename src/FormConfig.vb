@@ -26,7 +26,7 @@ Public Class FormConfig
     ''' <summary>The line index of the key's entry, -1 when the key is absent.</summary>
     Private Function FindKey(varKey As String) As Integer
         For i = 0 To MyLines.Count - 1
-            Dim p As Integer = MyLines(i).IndexOf("=")
+            Dim p As Integer = MyLines(i).IndexOf("="c)
             If p = Len(varKey) AndAlso Strings.Left(MyLines(i), 1) <> ";" AndAlso Strings.Left(MyLines(i), p) = varKey Then
                 Return i
             End If
