@@ -7,6 +7,7 @@
 Public MustInherit Class Bench
     Implements IDisposable
 
+    Protected Const DC1 = ChrW(&H11), DC2 = ChrW(&H12), DC3 = ChrW(&H13), DC4 = ChrW(&H14), LF = vbLf, CRLF = vbCrLf
     Protected Form As FormMain
     Protected ReadOnly Dir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())).FullName
     Protected Shared ReadOnly Files As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(FormMain).Assembly.Location), "Files")

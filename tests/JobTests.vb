@@ -2,8 +2,6 @@
 Public Class JobTests
     Inherits Bench
 
-    Const DC1 = ChrW(&H11), DC2 = ChrW(&H12), DC3 = ChrW(&H13), DC4 = ChrW(&H14), LF = vbLf
-
     <Fact>
     Public Sub Start()
         Load("BaudRate=4800", "Left=50", "Top=60")

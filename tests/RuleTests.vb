@@ -2,8 +2,6 @@
 Public Class RuleTests
     Inherits Bench
 
-    Const DC1 = ChrW(&H11), DC2 = ChrW(&H12), DC3 = ChrW(&H13), DC4 = ChrW(&H14), LF = vbLf, CRLF = vbCrLf
-
     Public Sub New()
         Form = New FormMain
     End Sub
