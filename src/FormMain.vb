@@ -411,7 +411,8 @@ Free:
 
     ''' <summary>
     ''' Returns -1 for strings of one character or less. Otherwise it returns Val of the digits
-    ''' after the first character, e.g. "O0012" gives 12. No digits gives 0.
+    ''' after the first character, up to the first non-digit, e.g. "O0012(T5)" gives 12. No digits
+    ''' gives 0.
     ''' </summary>
     Private Function Get_O(varO As String) As Integer
         Dim LenOdata As Integer = Len(varO)
@@ -424,6 +425,8 @@ Free:
             Select Case buf2
                 Case "0" To "9"
                     CutOdata += buf2
+                Case Else
+                    Exit For
             End Select
         Next
         Return Val(CutOdata)
@@ -609,9 +612,9 @@ Free:
                                     OpenInTheEditor(hTmp, True)
                                     Dim ret As String = DeleteTemp()
                                     ' The edited text is checked again from the start,
-                                    ' recursively.
+                                    ' recursively, and that check's result stands.
                                     varNCD = NCD_CHeck(ret)
-                                    EasO = O_Search(varNCD)
+                                    Return varNCD
                                 Else
                                     MsgBox("中止しました")
                                     ' An empty result means the user aborted. The caller then
@@ -639,6 +642,7 @@ Free:
                                     OpenInTheEditor(hTmp, True)
                                     Dim ret As String = DeleteTemp()
                                     varNCD = NCD_CHeck(ret)
+                                    Return varNCD
                                 Else
                                     MsgBox("中止しました")
                                     Return ""

@@ -35,13 +35,21 @@ Public Class JobTests
     <Fact>
     Public Sub QueueText()
         Load()
-        Answer("=7", "No", "OK")
+        ' The editor drops the second line and renumbers O7 as O17.
+        IO.File.WriteAllText(Editor, "#!/bin/sh" + LF + "sed -i -e 2d -e s/O7/O17/ ""$(printf %s ""$1"" | tr '\\' /)""" + LF)
+        Answer("=7", "No", "OK", "Yes", "Yes")
         Dim Drop = Sub(text As String) [Call]("ListBox1_DragDrop", Nothing, New DragEventArgs(New DataObject(text), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
         Drop("G01 X1.")
-        Drop("O7" + vbCrLf + "G02")
+        Drop("O7(T1)" + vbCrLf + "G02")
         Assert.Equal(3, Seen.Count)
         Assert.Equal("O7" + vbCrLf + "G01 X1.", Member([Call]("Files_"), "NakedStr"))
         Assert.Equal("Holding", CType([Call]("ListBox1"), ListBox).Items(0))
+        ' A repeated number, and one already queued, each fixed in the editor once.
+        Form.SetFile(NcFile("a.nc", "O9"))
+        Drop("O5" + vbCrLf + "O5" + vbCrLf + "O6")
+        Drop("O7" + vbCrLf + "O9")
+        Assert.Equal(5, Seen.Count)
+        Assert.Equal("O7" + vbCrLf + "G01 X1." + vbCrLf + "O5" + vbCrLf + "O6" + vbCrLf + "O17" + vbCrLf, Member([Call]("Files_"), "NakedStr"))
     End Sub
 
     <Fact>
