@@ -489,7 +489,7 @@ Free:
         ' With no O at all, the whole text comes back as a single element.
         If nonsanko Is Nothing = True Then
             ReDim nonsanko(0)
-            nonsanko(0) = whrData
+            nonsanko(0) = UCase(whrData)
         Else
             For i = 0 To UBound(nonsanko)
                 nonsanko(i) = UCase(nonsanko(i))
