@@ -886,7 +886,7 @@ Free:
                                Optional ByVal Indent As String = "",
                                Optional ByVal EscIndent As List(Of Char) = Nothing) As String
         If EscIndent Is Nothing Then EscIndent = New List(Of Char)
-        Replace(Replace(NCD, vbCr, vbCrLf), vbLf, vbCrLf)
+        NCD = Replace(Replace(Replace(NCD, vbCrLf, vbLf), vbCr, vbLf), vbLf, vbCrLf)
         Dim buf() As String = Split(NCD, vbCrLf)
         Dim buf2 As New List(Of String)
         For Each i In buf
@@ -1965,7 +1965,7 @@ Free:
 
                 ' Removing the last file sets MyArr to Nothing, so an empty list is always
                 ' Nothing, never a zero-length array.
-                If UBound(MyArr) = 0 Then
+                If UBound(MyArr) = 0 AndAlso VarID = 0 Then
                     MyArr = Nothing
                 Else
                     Dim Tokumei() As String = Nothing
