@@ -613,8 +613,7 @@ Free:
                                     Dim ret As String = DeleteTemp()
                                     ' The edited text is checked again from the start,
                                     ' recursively, and that check's result stands.
-                                    varNCD = NCD_CHeck(ret)
-                                    Return varNCD
+                                    Return NCD_CHeck(ret)
                                 Else
                                     MsgBox("中止しました")
                                     ' An empty result means the user aborted. The caller then
@@ -641,8 +640,7 @@ Free:
                                     Dim hTmp As String = CreateTemp(varNCD)
                                     OpenInTheEditor(hTmp, True)
                                     Dim ret As String = DeleteTemp()
-                                    varNCD = NCD_CHeck(ret)
-                                    Return varNCD
+                                    Return NCD_CHeck(ret)
                                 Else
                                     MsgBox("中止しました")
                                     Return ""
