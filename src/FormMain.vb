@@ -10,13 +10,13 @@ Public Class FormMain
 
 #Region "移動系"
     Dim GripX, GripY As Integer
-    Private Sub Form1_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
+    Private Sub FormMain_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
         If e.Button = Windows.Forms.MouseButtons.Left Then
             GripX = e.X
             GripY = e.Y
         End If
     End Sub
-    Private Sub Form1_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseMove
+    Private Sub FormMain_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseMove
         If e.Button = Windows.Forms.MouseButtons.Left Then
             ' The form has no border. e.X is relative to the form, so moving by the offset keeps
             ' the grip point under the cursor.
@@ -184,8 +184,8 @@ Public Class FormMain
     End Function
 
     Dim MyReceive As String
-    Dim TT As ToolTip
-    Dim Chk As Boolean
+    Dim DropTip As ToolTip
+    Dim TipShown As Boolean
 #End Region
 
 #Region "ポート関連"
@@ -1387,11 +1387,11 @@ Free:
                 Case "[DC2]"
                     DC2_Receive()
                 Case "[DC3]"
-                    DC3_Reecive()
+                    DC3_Receive()
                 Case "[DC4]"
                     DC4_Receive()
                 Case "%"
-                    ぱ()
+                    Percent_Receive()
                 ' Bytes that MyEnc.IAC turns into an empty string are dropped.
                 Case "", Nothing
                 Case Else
@@ -1427,7 +1427,7 @@ Free:
     ''' DC3 stops an active send. From 送信待機 or 送信停止 it returns to 待機. Every other status is left
     ''' unchanged.
     ''' </summary>
-    Private Sub DC3_Reecive()
+    Private Sub DC3_Receive()
         LogWrite("[DC3]---Received")
         LastDC = 3
         Select Case Status
@@ -1457,7 +1457,7 @@ Free:
     ''' With pChk ON, % acts as a toggle. The first % from 受信, 受信待機 or 待機 starts 受信中. The next %
     ''' returns to 受信待機 and leaves a CRLF between programs. With pChk OFF, % is kept as data.
     ''' </summary>
-    Private Sub ぱ() '受信中に%記号を受信した時の動作
+    Private Sub Percent_Receive() '受信中に%記号を受信した時の動作
         If pChk = True Then
             LogWrite("[%]-----Received")
             Select Case Status
@@ -1478,7 +1478,7 @@ Free:
 #End Region
 
 #Region "制御詳細"
-    Private Sub MainForm_Load(sender As System.Object, e As System.EventArgs) Handles Me.Load
+    Private Sub FormMain_Load(sender As System.Object, e As System.EventArgs) Handles Me.Load
         Dim AppName As String = Application.ProductName
         Me.Text = AppName
         Label3.Text = AppName
@@ -1510,9 +1510,9 @@ Free:
 
 
 
-        TT = New ToolTip
-        TT.IsBalloon = True
-        TT.SetToolTip(ListBox1, "送信するファイルをドロップしてください")
+        DropTip = New ToolTip
+        DropTip.IsBalloon = True
+        DropTip.SetToolTip(ListBox1, "送信するファイルをドロップしてください")
 
     End Sub
     Private Sub FormMain_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
@@ -1759,11 +1759,10 @@ Free:
 
     Private Sub FormMain_Activated(sender As Object, e As EventArgs) Handles Me.Activated
         Me.ActiveControl = Nothing
-        Dim AB As Boolean = Chk
-        If AB = False Then
+        If TipShown = False Then
             ' The tooltip is shown only on the first activation.
-            TT.Show("送信するファイルをドロップしてください", ListBox1, 50, 10, 1600)
-            Chk = True
+            DropTip.Show("送信するファイルをドロップしてください", ListBox1, 50, 10, 1600)
+            TipShown = True
         End If
     End Sub
 

@@ -151,10 +151,10 @@ Public Class JobTests
     Public Sub Window()
         Load()
         [Call]("FormMain_Activated", Form, EventArgs.Empty)
-        Assert.True([Call]("Chk"))
+        Assert.True([Call]("TipShown"))
         Dim Start As Point = Form.Location
-        [Call]("Form1_MouseDown", Form, New MouseEventArgs(MouseButtons.Left, 1, 10, 10, 0))
-        [Call]("Form1_MouseMove", Form, New MouseEventArgs(MouseButtons.Left, 0, 40, 30, 0))
+        [Call]("FormMain_MouseDown", Form, New MouseEventArgs(MouseButtons.Left, 1, 10, 10, 0))
+        [Call]("FormMain_MouseMove", Form, New MouseEventArgs(MouseButtons.Left, 0, 40, 30, 0))
         Assert.Equal(Start + New Size(30, 20), Form.Location)
         CType([Call]("Button1"), Button).PerformClick()
         Assert.True(Form.IsDisposed)
