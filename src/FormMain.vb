@@ -214,22 +214,20 @@ Public Class FormMain
         If SerialPortNames Is Nothing Then
             LogWrite("ポートが検出できませんでした")
         End If
-        Dim buf() As String = Split(ChkCnf("DisablePorts"), " ")
+        Dim DisabledPorts() As String = Split(ChkCnf("DisablePorts"), " ")
         ' An empty DisablePorts setting splits into one empty element. It is cleared here so no
         ' port is matched against "".
-        If UBound(buf) = 0 Then
-            If buf(0) = "" Then
-                buf = Nothing
+        If UBound(DisabledPorts) = 0 Then
+            If DisabledPorts(0) = "" Then
+                DisabledPorts = Nothing
             End If
         End If
         Dim ValidPort As New List(Of String) 'バッファを初期化
         For Each Port In SerialPortNames
-            Dim buf2 As Boolean = PortOpenTest(Port)
-            If buf2 = True Then 'ポートが開けたら
+            If PortOpenTest(Port) = True Then 'ポートが開けたら
                 If GetPortType(Port) = "USB接続" OrElse GetCnf("OnlyUSB", "ON") = "OFF" Then 'USBが接続されているか調べる
-                    If buf Is Nothing = False Then '使用禁止ポートの指定がある場合
-                        Dim AAA As Integer = Array.IndexOf(buf, Port)
-                        If AAA <> -1 Then
+                    If DisabledPorts Is Nothing = False Then '使用禁止ポートの指定がある場合
+                        If Array.IndexOf(DisabledPorts, Port) <> -1 Then
                             LogWrite(Port + " は使用禁止ポートに指定されています")
                             Continue For
                         End If
@@ -246,34 +244,32 @@ Public Class FormMain
             LogWrite("**** ポートサーチ終了 ****")
             Exit Function
         End If
-        Dim SerailPorters() As String = ValidPort.ToArray
-        LogWrite("有効なポートの数 => " & SerailPorters.Length)
-        For Each MyPort In SerailPorters
+        LogWrite("有効なポートの数 => " & ValidPort.Count)
+        For Each MyPort In ValidPort
             LogWrite("PortName => " + MyPort)
         Next
-        Dim AAA2 As String = ChkCnf("Port")
-        Select Case AAA2
+        Dim PortSetting As String = ChkCnf("Port")
+        Select Case PortSetting
             Case ""
-                AAA2 = "Auto"
+                PortSetting = "Auto"
         End Select
         Dim SelectedPort As String = ""
-        Select Case LCase(AAA2)
+        Select Case LCase(PortSetting)
             ' Auto, blank or - picks the first valid port in the order Windows lists them. Any
             ' other value must match a valid port name exactly.
             Case "auto", "", "-"
                 LogWrite("PortSelectMode => 自動")
-                SelectedPort = SerailPorters(0)
+                SelectedPort = ValidPort(0)
             Case Else
                 LogWrite("PortSelectMode => 指定")
-                Dim AAA3 As Integer = Array.IndexOf(SerailPorters, AAA2)
-                If AAA3 = -1 Then
+                If ValidPort.IndexOf(PortSetting) = -1 Then
                     LogWrite("指定したポートが有効ではありません")
                     PortSearch = ""
                     LogWrite("ポートは選択されていません")
                     LogWrite("**** ポートサーチ終了 ****")
                     Exit Function
                 Else
-                    SelectedPort = AAA2
+                    SelectedPort = PortSetting
                 End If
         End Select
         LogWrite("ポート " + SelectedPort + " を選択")
@@ -317,25 +313,25 @@ Public Class FormMain
     ''' is restored, and the port reopened, on both the success and the failure path.
     ''' </summary>
     Private Function PortOpenTest(varPortName As String) As Boolean
-        Dim MoTo As String = S_Port.PortName
-        Dim IsO As Boolean = S_Port.IsOpen
-        If IsO = True Then
+        Dim OriginalName As String = S_Port.PortName
+        Dim WasOpen As Boolean = S_Port.IsOpen
+        If WasOpen = True Then
             S_Port.Close()
         End If
         S_Port.PortName = varPortName
         On Error GoTo Free
         S_Port.Open()
         S_Port.Close()
-        If IsO Then
-            S_Port.PortName = MoTo
+        If WasOpen Then
+            S_Port.PortName = OriginalName
             S_Port.Open()
         End If
         Return True
         Exit Function
 Free:
         Err.Clear()
-        If IsO Then
-            S_Port.PortName = MoTo
+        If WasOpen Then
+            S_Port.PortName = OriginalName
             S_Port.Open()
         End If
         Return False
@@ -1068,51 +1064,49 @@ Free:
     End Sub
 
     Private Function PortConfig() As Boolean
-        Dim buf As IO.Ports.SerialPort = S_Port
-        Dim MoTo As String = PortSearch()
-        If MoTo = "" Then
+        Dim PortName As String = PortSearch()
+        If PortName = "" Then
             LogWrite("有効なポートが検出できませんでした(T_T)")
             Return False
         End If
         ' Port settings are applied while closed. The port is reopened only if it was open on
         ' entry.
-        Dim buf3 As Boolean = buf.IsOpen
-        If buf3 = True Then
-            buf.Close()
+        Dim WasOpen As Boolean = S_Port.IsOpen
+        If WasOpen = True Then
+            S_Port.Close()
         End If
-        buf.PortName = MoTo
-        LogWrite("通信ポート==>" + buf.PortName)
-        buf.BaudRate = CInt(Val(GetCnf("BaudRate", "9600")))
-        LogWrite($"ポート設定 ボーレート : {CStr(buf.BaudRate)}")
-        buf.Parity = GetVarParity(CStr(GetCnf("Parity", "None")))
+        S_Port.PortName = PortName
+        LogWrite("通信ポート==>" + S_Port.PortName)
+        S_Port.BaudRate = CInt(Val(GetCnf("BaudRate", "9600")))
+        LogWrite($"ポート設定 ボーレート : {CStr(S_Port.BaudRate)}")
+        S_Port.Parity = GetVarParity(CStr(GetCnf("Parity", "None")))
         LogWrite($"ポート設定 パリティ : {GetCnf("Parity", "")}")
         ' Val ignores the trailing space, so the default is 8.
-        buf.DataBits = CInt(Val(GetCnf("DataBits", "8 ")))
-        LogWrite($"ポート設定 データビット : {CStr(buf.DataBits)}")
+        S_Port.DataBits = CInt(Val(GetCnf("DataBits", "8 ")))
+        LogWrite($"ポート設定 データビット : {CStr(S_Port.DataBits)}")
         ' The number is cast to the StopBits enum: 1 is One, 2 is Two, 3 is OnePointFive. "1.5"
         ' rounds to 2. This replaces the Two set in the designer.
-        buf.StopBits = CInt(Val(GetCnf("StopBits", "1")))
-        LogWrite($"ポート設定 ストップビット : {CStr(buf.StopBits)}")
+        S_Port.StopBits = CInt(Val(GetCnf("StopBits", "1")))
+        LogWrite($"ポート設定 ストップビット : {CStr(S_Port.StopBits)}")
         ' The flags touch the port only when they change. MyRTS and MyDTR start False, so a False
         ' setting leaves the port's own default.
         FlgRTS = GetCnf("RTS", "ON") = "ON"
         FlgDTR = GetCnf("DTR", "OFF") = "ON"
         ' Mono does not implement these two.
         If Type.GetType("Mono.Runtime") Is Nothing Then
-            buf.DiscardNull = True
-            buf.ReceivedBytesThreshold = 1
+            S_Port.DiscardNull = True
+            S_Port.ReceivedBytesThreshold = 1
         End If
         ' -1 is an infinite timeout, so Write blocks until the driver accepts the bytes.
-        buf.ReadTimeout = -1
-        buf.WriteTimeout = -1
+        S_Port.ReadTimeout = -1
+        S_Port.WriteTimeout = -1
 
 
-        If buf3 = True Then
-            buf.Open()
+        If WasOpen = True Then
+            S_Port.Open()
         Else
-            buf.Close()
+            S_Port.Close()
         End If
-        buf = Nothing
         Return True
     End Function
 #End Region
