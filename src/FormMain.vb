@@ -349,9 +349,9 @@ Free:
                 retparity = IO.Ports.Parity.Mark
             Case "space", "0"
                 retparity = IO.Ports.Parity.Space
-            ' Unknown text gives 0, which is Parity.None.
+            ' Unknown text gives Parity.None.
             Case Else
-                retparity = 0
+                retparity = IO.Ports.Parity.None
         End Select
         Return retparity
     End Function
@@ -1097,9 +1097,9 @@ Free:
             S_Port.DiscardNull = True
             S_Port.ReceivedBytesThreshold = 1
         End If
-        ' -1 is an infinite timeout, so Write blocks until the driver accepts the bytes.
-        S_Port.ReadTimeout = -1
-        S_Port.WriteTimeout = -1
+        ' With an infinite timeout, Write blocks until the driver accepts the bytes.
+        S_Port.ReadTimeout = IO.Ports.SerialPort.InfiniteTimeout
+        S_Port.WriteTimeout = IO.Ports.SerialPort.InfiniteTimeout
 
 
         If WasOpen = True Then
@@ -1136,7 +1136,7 @@ Free:
         MH = (CH - LH) * 0.5
         RH = CH - LH
 
-        Dim CW As Long, LW As Long, LE As Long, CE As Long, RE As Long 'フォームの幅、左、中央、右
+        Dim CW As Long, LW As Long, CE As Long, RE As Long 'フォームの幅、左、中央、右
         CW = Screen.PrimaryScreen.WorkingArea.Width
         LW = Target.Width
         CE = (CW - LW) * 0.5
