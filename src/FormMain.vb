@@ -367,11 +367,11 @@ Free:
     ''' <summary>
     ''' An empty config value always falls back to the default, so a setting cannot be forced to "".
     ''' </summary>
-    Private Function GetCnf(varKey As String, Optional DefKey As String = "") As Object
+    Private Function GetCnf(varKey As String, Optional varDef As String = "") As Object
         Dim MyResult As String
         MyResult = MyCnf.CheckData(varKey)
         If MyResult = "" Then
-            Return DefKey
+            Return varDef
         Else
             Return MyResult
         End If
@@ -1477,10 +1477,9 @@ Free:
         Me.Text = AppName
         Label3.Text = AppName
         Label3.Left = (Me.Width - Label3.Width) / 2
-        Dim AsmPath As String = GetFullPath("Config.ini")
         MyCnf = New FormConfig
         MyCnf.Owner = Me
-        MyCnf.FilePath_ = AsmPath
+        MyCnf.FilePath_ = GetFullPath("Config.ini")
         ' The designer colours are captured before any status recolours the box, so 待機 can restore
         ' them.
         BB_Color = TextBox1.BackColor
@@ -1493,12 +1492,11 @@ Free:
         LogWrite("初期化---完了")
         Files_ = New SousinnData
         Files_.List1 = ListBox1
-        Dim HHH() As String = System.Environment.GetCommandLineArgs
-        Dim i4 As Integer = UBound(HHH)
-        If i4 > 0 Then
+        Dim Args() As String = System.Environment.GetCommandLineArgs
+        If UBound(Args) > 0 Then
             ' Index 0 is the executable's own path, so files start at 1.
-            For i5 As Integer = 1 To i4
-                SetFile(HHH(i5))
+            For i As Integer = 1 To UBound(Args)
+                SetFile(Args(i))
             Next
         End If
 
@@ -1511,11 +1509,9 @@ Free:
     End Sub
     Private Sub FormMain_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         PortOpen = False
-        Dim ob1 As Integer = Me.Left
         ' Saved as Left and Top, which Syokika reads back on the next start.
-        MyCnf.AddData("Left", CStr(ob1), "")
-        Dim ob2 As Integer = Me.Top
-        MyCnf.AddData("Top", CStr(ob2), "")
+        MyCnf.AddData("Left", CStr(Me.Left), "")
+        MyCnf.AddData("Top", CStr(Me.Top), "")
         MyCnf.DataSaveing()
     End Sub
     Private Sub FormMain_Closed(sender As Object, e As EventArgs) Handles Me.Closed
