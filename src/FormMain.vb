@@ -1787,9 +1787,9 @@ Free:
         Public Sub UpID(ByVal VarID As Integer)
             Dim EasO As String()
             EasO = MyArr.Clone()
-            Dim UPIDChange As Integer = VarID - 1
-            MyArr(UPIDChange) = EasO(VarID)
-            MyArr(VarID) = EasO(UPIDChange)
+            Dim OtherID As Integer = VarID - 1
+            MyArr(OtherID) = EasO(VarID)
+            MyArr(VarID) = EasO(OtherID)
             ListActRev()
         End Sub
         ''' <summary>
@@ -1798,9 +1798,9 @@ Free:
         Public Sub DnID(ByVal VarID As Integer)
             Dim EasO As String()
             EasO = MyArr.Clone()
-            Dim UPIDChange As Integer = VarID + 1
-            MyArr(UPIDChange) = EasO(VarID)
-            MyArr(VarID) = EasO(UPIDChange)
+            Dim OtherID As Integer = VarID + 1
+            MyArr(OtherID) = EasO(VarID)
+            MyArr(VarID) = EasO(OtherID)
             ListActRev()
         End Sub
         Public ReadOnly Property Count As Integer
@@ -1818,8 +1818,8 @@ Free:
         ''' Holdingメモリを更新します
         ''' </summary>
         Public Property NakedStr As String
-            Set(amateur As String)
-                MyNaked = amateur
+            Set
+                MyNaked = Value
                 ListActRev()
             End Set
             Get
@@ -1835,12 +1835,12 @@ Free:
         ''' Holdingメモリに追記します
         ''' </summary>
         Public WriteOnly Property AddHolding As String
-            Set(amateur As String)
-                If amateur <> "" Then
+            Set
+                If Value <> "" Then
                     If NakedStr = "" Then
-                        NakedStr = amateur
+                        NakedStr = Value
                     Else
-                        NakedStr = NakedStr & vbCrLf & amateur
+                        NakedStr = NakedStr & vbCrLf & Value
                     End If
                 End If
             End Set
@@ -1955,19 +1955,19 @@ Free:
                 If UBound(MyArr) = 0 AndAlso VarID = 0 Then
                     MyArr = Nothing
                 Else
-                    Dim Tokumei() As String = Nothing
+                    Dim Remaining() As String = Nothing
                     For i = 0 To UBound(MyArr)
                         If i = VarID Then
                         Else
-                            If Tokumei Is Nothing = True Then
-                                ReDim Tokumei(0)
+                            If Remaining Is Nothing = True Then
+                                ReDim Remaining(0)
                             Else
-                                ReDim Preserve Tokumei(UBound(Tokumei) + 1)
+                                ReDim Preserve Remaining(UBound(Remaining) + 1)
                             End If
-                            Tokumei(UBound(Tokumei)) = MyArr(i)
+                            Remaining(UBound(Remaining)) = MyArr(i)
                         End If
                     Next
-                    MyArr = Tokumei
+                    MyArr = Remaining
                 End If
             End If
             ListActRev()
@@ -1995,19 +1995,19 @@ Free:
                     Else
                         PO = System.IO.File.ReadAllText(MyArr(TgtID))
 
-                        Dim Tokumei() As String = Nothing
+                        Dim Remaining() As String = Nothing
                         For i = 0 To UBound(MyArr)
                             If i = TgtID Then
                             Else
-                                If Tokumei Is Nothing = True Then
-                                    ReDim Tokumei(0)
+                                If Remaining Is Nothing = True Then
+                                    ReDim Remaining(0)
                                 Else
-                                    ReDim Preserve Tokumei(UBound(Tokumei) + 1)
+                                    ReDim Preserve Remaining(UBound(Remaining) + 1)
                                 End If
-                                Tokumei(UBound(Tokumei)) = MyArr(i)
+                                Remaining(UBound(Remaining)) = MyArr(i)
                             End If
                         Next
-                        MyArr = Tokumei
+                        MyArr = Remaining
                     End If
             End Select
             ListActRev()
