@@ -445,7 +445,7 @@ Free:
 
         Dim KakkoCount As Integer = 0
         Dim KakkoFlg As Boolean = False
-        Dim nonsanko() As String = Nothing
+        Dim Blocks() As String = Nothing
         Dim whrData As String = ""
         For i = 0 To Len(Upper) - 1
             buf = Upper.Substring(i, 1)
@@ -461,10 +461,10 @@ Free:
                     End If
                 Case "O", ":"
                     If KakkoCount = 0 Then
-                        If nonsanko Is Nothing = True Then
-                            ReDim nonsanko(0)
+                        If Blocks Is Nothing = True Then
+                            ReDim Blocks(0)
                         Else
-                            ReDim Preserve nonsanko(UBound(nonsanko) + 1)
+                            ReDim Preserve Blocks(UBound(Blocks) + 1)
                         End If
                         ' A colon that starts a block is written as O.
                         buf = "O"
@@ -473,7 +473,7 @@ Free:
             End Select
 
             If KakkoFlg = True Then
-                nonsanko(UBound(nonsanko)) += buf
+                Blocks(UBound(Blocks)) += buf
             Else
                 If whrData = "" Then
                     whrData = buf
@@ -483,16 +483,16 @@ Free:
             End If
         Next
         ' With no O at all, the whole text comes back as a single element.
-        If nonsanko Is Nothing = True Then
-            ReDim nonsanko(0)
-            nonsanko(0) = UCase(whrData)
+        If Blocks Is Nothing = True Then
+            ReDim Blocks(0)
+            Blocks(0) = UCase(whrData)
         Else
-            For i = 0 To UBound(nonsanko)
-                nonsanko(i) = UCase(nonsanko(i))
+            For i = 0 To UBound(Blocks)
+                Blocks(i) = UCase(Blocks(i))
             Next
         End If
 
-        Return nonsanko
+        Return Blocks
     End Function
 #End Region
 #Region "外部テキストエディタを開く関係"
@@ -696,21 +696,21 @@ Free:
 #Region "CNC構文"
     Private Function SpInsAll(varClms As String) As String
         Dim lines() As String = Split(varClms, vbCrLf)
-        Dim nonsanko() As String = Nothing
+        Dim Spaced() As String = Nothing
         For i = 0 To UBound(lines)
             If i = 0 And lines(i) = " " Then
             ElseIf i = UBound(lines) And lines(i) = "" Then
             Else
-                If nonsanko Is Nothing = True Then
-                    ReDim nonsanko(0)
+                If Spaced Is Nothing = True Then
+                    ReDim Spaced(0)
                 Else
-                    ReDim Preserve nonsanko(UBound(nonsanko) + 1)
+                    ReDim Preserve Spaced(UBound(Spaced) + 1)
                 End If
-                nonsanko(UBound(nonsanko)) = SpInsClm(lines(i))
+                Spaced(UBound(Spaced)) = SpInsClm(lines(i))
             End If
         Next
 
-        Return Join(nonsanko, vbCrLf)
+        Return Join(Spaced, vbCrLf)
     End Function
     Private Function SpInsClm(varClm As String) As String
         'コロンの後にスペースを挿入し、すべて大文字として返す
@@ -723,9 +723,9 @@ Free:
         If LenEasData = 0 Then
             Return ""
         End If
-        Dim Nonsanko() As String = Split("INT,FIX,ROUND,ABS,SIN,COS,SQRT,ATAN,TAN,IN,FI,RO,AB,SI,CO,SQ,AT,TA,EQ,NE,LT,LE,GT,GE,OR,XOR", ",")
-        For i = 0 To UBound(Nonsanko)
-            EasData = Replace(EasData, Nonsanko(i), LCase(Nonsanko(i)))
+        Dim Keywords() As String = Split("INT,FIX,ROUND,ABS,SIN,COS,SQRT,ATAN,TAN,IN,FI,RO,AB,SI,CO,SQ,AT,TA,EQ,NE,LT,LE,GT,GE,OR,XOR", ",")
+        For i = 0 To UBound(Keywords)
+            EasData = Replace(EasData, Keywords(i), LCase(Keywords(i)))
         Next
 
         Dim SL_Data As String = ""
@@ -1210,20 +1210,20 @@ Free:
 
         LogWrite("FilePath==>" + AFN)
 
-        Dim BBB() As String = Split(varData, vbCrLf)
-        Dim nonsanko As New List(Of String)
-        For Each i In BBB
-            nonsanko.Add(Trim(i))
+        Dim Lines() As String = Split(varData, vbCrLf)
+        Dim Trimmed As New List(Of String)
+        For Each i In Lines
+            Trimmed.Add(Trim(i))
         Next
         ' "ON" or "1" reformats the text. "2" also indents every line with a tab, except lines
         ' starting with O, N or %. Any other value writes the trimmed lines as they are.
         Select Case GetCnf("NCD_Style", "1")
             Case "ON", "1"
-                System.IO.File.WriteAllText(AFN, FormatNCD(Join(nonsanko.ToArray, vbCrLf)), ENC)
+                System.IO.File.WriteAllText(AFN, FormatNCD(Join(Trimmed.ToArray, vbCrLf)), ENC)
             Case "2"
-                System.IO.File.WriteAllText(AFN, FormatNCD(Join(nonsanko.ToArray, vbCrLf), "", vbTab, "ON%".ToCharArray.ToList), ENC)
+                System.IO.File.WriteAllText(AFN, FormatNCD(Join(Trimmed.ToArray, vbCrLf), "", vbTab, "ON%".ToCharArray.ToList), ENC)
             Case Else
-                System.IO.File.WriteAllText(AFN, Join(nonsanko.ToArray, vbCrLf), ENC)
+                System.IO.File.WriteAllText(AFN, Join(Trimmed.ToArray, vbCrLf), ENC)
         End Select
         LogWrite("FileSave---Complete")
 
