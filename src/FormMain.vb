@@ -667,9 +667,8 @@ Free:
         Dim TmpPath As String = CStr(GetCnf("TempFile", "Tmp.txt"))
         Dim ReStr As String
         ReStr = GetFullPath(TmpPath)
-        Dim baf As Boolean = System.IO.File.Exists(ReStr)
         Dim ReStr2 As String = ""
-        If baf Then
+        If System.IO.File.Exists(ReStr) Then
             ReStr2 = System.IO.File.ReadAllText(ReStr)
             System.IO.File.Delete(ReStr)
         End If
@@ -965,10 +964,10 @@ Free:
         For i = 0 To 9
             ReStr = Replace(ReStr, CStr(i) + "#", CStr(i) + " #")
         Next
-        For i = 0 To UBound(rep2.ToArray)
+        For i = 0 To rep2.Count - 1
             ReStr = Replace(ReStr, "しき" + i.ToString, rep2(i))
         Next
-        For i = 0 To UBound(rep1.ToArray)
+        For i = 0 To rep1.Count - 1
             ReStr = Replace(ReStr, "こめ" + i.ToString, " " + rep1(i))
         Next
 
@@ -1273,7 +1272,6 @@ Free:
                                         EasSaigoSend1 += vbCrLf + EasO(II)
                                     End If
                                 Next
-                                Dim EasSaigoSend0 As String = Files_.NakedStr
                                 If EasB = -1 Then
                                     Files_.NakedStr = EasSaigoSend1
                                 Else
