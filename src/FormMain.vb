@@ -1599,10 +1599,10 @@ Free:
         Static TcCount2 As Integer
         Static TcLenR As Integer
         Static TcCount4 As Integer
-        Static TcCount20 As Integer
+        Static TcCountSent As Integer
         Static TcCountEnd As Integer
         Static TcMoToR As String
-        Static TrgFlg As Integer
+        Static TcCountText As Integer
 
         ' TcCount0 is the number of ticks spent in the current status. TcMoToStatus starts as
         ' Nothing, so the first tick counts as a change.
@@ -1672,10 +1672,10 @@ Free:
                 If Files_.SendReady = True Then Status = "送信中"
             Case "送信終了"
                 If Status <> TcMoToStatus Then
-                    TcCount20 = 0
+                    TcCountSent = 0
                 Else
-                    TcCount20 += 1
-                    If TcCount20 >= 10 Then
+                    TcCountSent += 1
+                    If TcCountSent >= 10 Then
                         If TgrClose = True Then
                             Status = "終了待機"
                         Else
@@ -1709,21 +1709,21 @@ Free:
         End Select
 
         If TcMoToR = TextBox1.Text Then
-            TrgFlg += 1
+            TcCountText += 1
         Else
-            TrgFlg = 0
+            TcCountText = 0
         End If
         ChangeTgr = (TextBox1.Text <> Status)
         ' LogWrite puts messages in TextBox1. Once the text has stayed the same for more than 10
         ' ticks, it is replaced by the status name.
-        If TrgFlg > 10 And ChangeTgr = True Then
+        If TcCountText > 10 And ChangeTgr = True Then
             TextBox1.Text = Status
         End If
         TcMoToR = TextBox1.Text
 
 
         ' Resetting keeps the counter bounded however long the text stays unchanged.
-        If TrgFlg > 30000 Then TrgFlg = 0
+        If TcCountText > 30000 Then TcCountText = 0
         TcMoToStatus = Status
     End Sub
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
